@@ -40,8 +40,10 @@ Public Class Doc
     End Sub
 
     Public Sub OutlineSection()
-        Regions.Add(New Region With {.First = Math.Min(Anchor, Caret), .Last = Math.Max(Anchor, Caret)})
-        MoveToLineAndOffset(CInt(Regions.Last.First \ Wide), CInt(Regions.Last.First Mod Wide), False)
+        Dim first = Math.Min(Anchor, Caret)
+        Regions.Add(New Region With {.First = first, .Last = Math.Max(Anchor, Caret)})
+        Anchor = first
+        Caret = first
     End Sub
 
     ' Expands or collapses the innermost region at the caret.
