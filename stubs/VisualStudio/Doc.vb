@@ -21,10 +21,11 @@ Public Class Doc
         Return Forwarder.Face(Me, GetType(TextDocument))
     End Function
 
-    ' A copy, so that the add-in can close windows while it goes through them.
+    ' A copy, so that the add-in can close windows while it goes through them; a new proxy each
+    ' time, kept out of Face's cache, which is for objects whose identity counts.
     Public ReadOnly Property Windows As Object
         Get
-            Return Forwarder.Face(Host.Windows.Where(Function(w) w.Doc Is Me).Select(Function(w) w.Face).ToArray(), GetType(EnvDTE.Windows))
+            Return New Forwarder(Host.Windows.Where(Function(w) w.Doc Is Me).Select(Function(w) w.Face).ToArray(), GetType(EnvDTE.Windows)).GetTransparentProxy()
         End Get
     End Property
 

@@ -9,7 +9,7 @@ Public Class Forwarder
     Private ReadOnly Target As Object
     Private ReadOnly Types As Type()
 
-    Private Sub New(target As Object, types As Type())
+    Public Sub New(target As Object, ParamArray types As Type())
         MyBase.New(types(0))
         Me.Target = target
         Me.Types = types
