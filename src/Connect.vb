@@ -368,22 +368,22 @@ Public Class Connect
 
         Try
             ' FileMode.Create truncates any existing file.
-            Dim fs As New System.IO.FileStream(fname, FileMode.Create, FileAccess.Write, FileShare.None)
-            Dim bw As New System.IO.BinaryWriter(fs)
+            Using fs As New System.IO.FileStream(fname, FileMode.Create, FileAccess.Write, FileShare.None)
+                Dim bw As New System.IO.BinaryWriter(fs)
 
-            ' The count is written for the file layout, but the reader relies on the stream length
-            ' instead.
-            bw.Write(o.Length)
+                ' The count is written for the file layout, but the reader relies on the stream length
+                ' instead.
+                bw.Write(o.Length)
 
-            For Each t As Outline In o
-                bw.Write(t.StartLineOffset)
-                bw.Write(t.StartLine)
-                bw.Write(t.EndLineOffset)
-                bw.Write(t.EndLine)
-                bw.Write(t.Unfolded)
-            Next
+                For Each t As Outline In o
+                    bw.Write(t.StartLineOffset)
+                    bw.Write(t.StartLine)
+                    bw.Write(t.EndLineOffset)
+                    bw.Write(t.EndLine)
+                    bw.Write(t.Unfolded)
+                Next
 
-            fs.Close()
+            End Using
         Catch ex As Exception
             MsgBox("Unhandled exception in SaveOutlinesToFile()." & vbNewLine & vbNewLine & _
                    "Please report back this error." & vbNewLine & vbNewLine & _
