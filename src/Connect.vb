@@ -207,15 +207,15 @@ Public Class Connect
         ' Only items backed by exactly one file have a matching .outlines file.
         If Not item.FileCount = 1 Then Exit Sub
 
-        Dim Oname As String = item.FileNames(1) + ".outlines"
-        ' Oname holds the path under the new name and Nname the path under the old name in the
-        ' same folder. The move goes from old to new, for example Form1.vb.outlines becomes
-        ' Main.vb.outlines. A missing file or an existing target is ignored.
-        Dim Nname As String = System.IO.Path.GetDirectoryName(Oname) + System.IO.Path.DirectorySeparatorChar + oldname + ".outlines"
+        Dim NewOutlinesPath As String = item.FileNames(1) + ".outlines"
+        ' OldOutlinesPath is the path under the old name in the same folder. The move goes from old
+        ' to new, for example Form1.vb.outlines becomes Main.vb.outlines. A missing file or an
+        ' existing target is ignored.
+        Dim OldOutlinesPath As String = System.IO.Path.GetDirectoryName(NewOutlinesPath) + System.IO.Path.DirectorySeparatorChar + oldname + ".outlines"
 
         Try
-            Dim fi As New System.IO.FileInfo(Nname)
-            fi.MoveTo(Oname)
+            Dim fi As New System.IO.FileInfo(OldOutlinesPath)
+            fi.MoveTo(NewOutlinesPath)
         Catch ex As Exception
 
         End Try
