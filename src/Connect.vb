@@ -269,7 +269,7 @@ Public Class Connect
     End Function
 
     Private Function GetOutlinesFromFile(ByVal fname As String) As Outline()
-        If fname Is Nothing Then Throw New System.ArgumentNullException("txtdoc")
+        If fname Is Nothing Then Throw New System.ArgumentNullException("fname")
 
         Try
             Dim fs As New System.IO.FileStream(fname, FileMode.Open, FileAccess.Read, FileShare.Read)
