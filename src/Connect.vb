@@ -184,16 +184,12 @@ Public Class Connect
     ' The document has been saved or abandoned at this point.
 
     Public Sub OnDocumentClosing(ByVal doc As Document) Handles DocumentEvents.DocumentClosing
-        ' This is compared with doc.Saved below, so only saved documents get their outlines
-        ' written.
-        Dim Saved As Boolean = True
-
         If TypeOf doc.Object("") IsNot EnvDTE.TextDocument Then Exit Sub
 
         ' The file is rewritten only when the document is saved and it matches the pending
         ' capture. If the document was abandoned, the existing .outlines file stays as it was. If
         ' the capture is Nothing, the old file is deleted and no new one is written.
-        If doc.Saved = Saved And PendingDocumentName Is Nothing = False And (PendingDocumentName = doc.FullName) Then
+        If doc.Saved = True And PendingDocumentName Is Nothing = False And (PendingDocumentName = doc.FullName) Then
             DeleteFile(doc.FullName + ".outlines")
             If PendingDocumentOutlines Is Nothing = False Then SaveOutlinesToFile(doc.FullName + ".outlines", PendingDocumentOutlines)
         End If
