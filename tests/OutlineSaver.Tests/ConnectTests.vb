@@ -1,7 +1,7 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-' One test a job, through the add-in as the Visual Studio stand-in loads it and plays the user's commands.
-Public Class Jobs
+' The add-in as the Visual Studio stand-in loads it, driven by the user's commands.
+Public Class ConnectTests
     Implements IDisposable
 
     Private ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
